@@ -27,7 +27,7 @@ Public Class ChatHelpCmd
         End Set
     End Property
 
-    Friend Sub New()
+    Public Sub New()
         ' New commands start with an empty list, so HelpText is not Nothing.
         HelpText = New List(Of ChatHelpLine)
     End Sub

@@ -151,7 +151,7 @@ Class FileOpenView
 
             ' List Files
             If SelectType <> DialogType.Directory Then
-                Dim fileList As FileInfo() = dir.GetFiles("*.XML")
+                Dim fileList As FileInfo() = dir.GetFiles("*.xml")
 
                 For Each file As FileInfo In fileList
                     If Not file.Name = "" Then
@@ -255,12 +255,12 @@ Class FileOpenView
 
     Private Sub onLookin(ByVal sender As Object, ByVal e As IndexChangeEventArgs)
 
-        ' An Id of -1 means nothing is chosen. Changes raised while LookinRequery refills the list
+        ' An Index of -1 means nothing is chosen. Changes raised while LookinRequery refills the list
         ' are also skipped.
-        If e.Id > -1 AndAlso Not LookinUpdate Then
+        If e.Index > -1 AndAlso Not LookinUpdate Then
 
-            Trace.WriteLineIf(impSettings.ErrorLevel = TraceLevel.Verbose, "Lookin - " & e.Id.ToString)
-            CurrentPath = cmbLookin.Data.Item(e.Id).ToString
+            Trace.WriteLineIf(impSettings.ErrorLevel = TraceLevel.Verbose, "Lookin - " & e.Index.ToString)
+            CurrentPath = cmbLookin.Data.Item(e.Index).ToString
             ListFiles()
 
         End If

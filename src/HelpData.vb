@@ -31,7 +31,17 @@ Public NotInheritable Class HelpData
         Return Nothing
     End Function
 
-    Friend Sub New()
+    ''' <summary>
+    ''' Fills the shared list from HelpData.xml, which is embedded in the plug-in.
+    ''' </summary>
+    Friend Sub Load()
+        Dim serializer As New XmlSerializer(GetType(HelpData))
+        Using stream As System.IO.Stream = GetType(HelpData).Assembly.GetManifestResourceStream("ImpInventory.HelpData.xml")
+            serializer.Deserialize(stream)
+        End Using
+    End Sub
+
+    Public Sub New()
         mCommands = New List(Of ChatHelpCmd)
     End Sub
 End Class

@@ -45,6 +45,16 @@ Public NotInheritable Class ImbueData
         Return Nothing
     End Function
 
+    ''' <summary>
+    ''' Fills the shared list from ImbueData.xml, which is embedded in the plug-in.
+    ''' </summary>
+    Public Sub Load()
+        Dim serializer As New XmlSerializer(GetType(ImbueData))
+        Using stream As System.IO.Stream = GetType(ImbueData).Assembly.GetManifestResourceStream("ImpInventory.ImbueData.xml")
+            serializer.Deserialize(stream)
+        End Using
+    End Sub
+
     Public Sub New()
         mImbues = New List(Of Imbue)
     End Sub

@@ -325,4 +325,23 @@
         mMainViewLeft = -1
     End Sub
 
+    ''' <summary>
+    ''' Reads the settings file into the shared values. A missing file keeps the defaults.
+    ''' </summary>
+    Public Sub Load(ByVal fileName As String)
+        If System.IO.File.Exists(fileName) Then
+            Dim serializer As New System.Xml.Serialization.XmlSerializer(GetType(ObjSettings))
+            Using reader As New System.IO.StreamReader(fileName)
+                serializer.Deserialize(reader)
+            End Using
+        End If
+    End Sub
+
+    Public Sub Save(ByVal fileName As String)
+        Dim serializer As New System.Xml.Serialization.XmlSerializer(GetType(ObjSettings))
+        Using writer As New System.IO.StreamWriter(fileName)
+            serializer.Serialize(writer, Me)
+        End Using
+    End Sub
+
 End Class

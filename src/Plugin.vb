@@ -227,7 +227,7 @@ Public Class Plugin
         Catch ex As Exception
             Trace.WriteLineIf(impGlobals.impSettings.ErrorLevel >= TraceLevel.Error, "Shutdown - " & ex.Message & ex.StackTrace)
         End Try
-        Trace.WriteLineIf(impGlobals.impSettings.ErrorLevel = TraceLevel.Verbose, "Shutdown - Complete")
+        Trace.WriteLine("Shutdown - Complete")
     End Sub
 
 #Region "Init"
@@ -350,9 +350,10 @@ Public Class Plugin
                 End If
             Next
             cmbHtmlXSLT.Selected = i
-            If impGlobals.impSettings.SaveXSLTHtml.Length = 0 Then impGlobals.impSettings.SaveXSLTHtml = "Default.Html.xslt"
+            If impGlobals.impSettings.SaveXSLTHtml.Length = 0 Then impGlobals.impSettings.SaveXSLTHtml = "Html.Default.xslt"
 
             'Text Stylesheet
+            i = 0
             cmbTextXSLT.Clear()
             cmbTextXSLT.Add("{Default}", "Text.Default.xslt")
             For Each StyleInfo In dirInfo.GetFiles("*.Text.XSLT")
@@ -364,7 +365,7 @@ Public Class Plugin
                 End If
             Next
             cmbTextXSLT.Selected = i
-            If impGlobals.impSettings.SaveXSLTText.Length = 0 Then impGlobals.impSettings.SaveXSLTText = "Default.Html.xslt"
+            If impGlobals.impSettings.SaveXSLTText.Length = 0 Then impGlobals.impSettings.SaveXSLTText = "Text.Default.xslt"
 
         Catch ex As Exception
             Trace.WriteLineIf(impGlobals.impSettings.ErrorLevel >= TraceLevel.Error, "Option Choices - " & ex.Message & ex.StackTrace)
@@ -651,7 +652,7 @@ Public Class Plugin
     Private Sub onSaveDir(sender As Object, e As Decal.Adapter.ControlEventArgs)
         Trace.WriteLineIf(impGlobals.impSettings.ErrorLevel = TraceLevel.Verbose, "cmdSaveDir Click")
         impGlobals.DialogPath = impGlobals.impSettings.SaveDirectory
-        FileOpenDialog.Open(e.Id, FileOpenView.DialogType.SaveFile)
+        FileOpenDialog.Open(e.Id, FileOpenView.DialogType.Directory)
     End Sub
 #End Region
 
@@ -1567,7 +1568,7 @@ Public Class Plugin
     Private Sub ACWorld_CreateObject(sender As Object, e As Decal.Adapter.Wrappers.CreateObjectEventArgs) _
     Handles ACWorld.CreateObject
         If LoginComplete Then
-            Dim tWO As WorldObject = e.New
+            Dim tWO As WorldObject = e.[New]
             ' A container or focus appearing directly in the main pack rebuilds the slot list.
             If ((tWO.Container = ACCharacter.Id) AndAlso ((tWO.ObjectClass = ObjectClass.Container) Or (tWO.ObjectClass = ObjectClass.Foci))) Then
                 UpdatePacks()
@@ -1622,9 +1623,12 @@ Public Class Plugin
                 Case "save"
                     bValid = True
                     SaveScanXML()
-                ' Accepted only so that it does not trigger the invalid-command message.
+                ' Prints the lines of the help data's "help" entry in their colours.
                 Case "help"
                     bValid = True
+                    For Each helpLine As ChatHelpLine In impDescriptions.chatHelp.GetByID("help").HelpText
+                        AddChat(helpLine.Text, helpLine.Colour)
+                    Next
             End Select
 
             If Not bValid Then AddChat("Invalid Command [" & e.Text & "]", 6)

@@ -444,16 +444,16 @@ Friend Class impDescriptions
                                 sVal = ""
                                 For i = 0 To iCnt - 1
                                     sVal = tableSpells.GetById(iWO.Spell(i)).Name
-                                    val.Append(sVal)
+                                    val.Append(If(i = 0, "", ", ") & sVal)
                                 Next
                             Else
                                 For i = 0 To iCnt - 1
-                                    val.Append(tableSpells.GetById(iWO.Spell(i)).Name)
+                                    val.Append(If(i = 0, "", ", ") & tableSpells.GetById(iWO.Spell(i)).Name)
                                 Next
                             End If
                         Else
                             For i = 0 To iCnt - 1
-                                val.Append(iWO.Spell(i).ToString)
+                                val.Append(If(i = 0, "", ", ") & iWO.Spell(i).ToString)
                             Next
                         End If
 
