@@ -843,12 +843,11 @@ Public Class Plugin
             If LoginComplete Then
                 Dim iNum As Integer
                 Dim iFlag As Integer = 0
-                Dim tmpPack As StructPackScan
 
                 Trace.WriteLineIf(impGlobals.impSettings.ErrorLevel = TraceLevel.Verbose, "Pack Scan - Start")
                 'Reset Pack Containers
-                For Each tmpPack In tglPacks
-                    With tmpPack
+                For iNum = 0 To tglPacks.Length - 1
+                    With tglPacks(iNum)
                         .PackID = 0
                         .Scan = False
                         .isPack = False
@@ -860,6 +859,7 @@ Public Class Plugin
                 Next
                 'Setup your Backpack Container
                 tglPacks(0).PackID = ACCharacter.Id
+                tglPacks(0).Scan = True
                 tglPacks(0).Ctrl.Matte = Drawing.Color.Black
                 tglPacks(0).Ctrl.Background = &H600127E
                 tglPacks(0).isPack = True

@@ -185,7 +185,7 @@ Friend Class impDescriptions
                 Case 256
                     sTemplate = "{DamMod} {Imbue} {Spd} {Att} {Def} {Range} {LF} {Mana} {Rate} {Lore} {Race} {Rank} {Skill} {LF} {Spells} {Value} {Mat} {Wrk} {TinkCnt}"
                 Case 32768
-                    sTemplate = "{Mana} {Elem} {Imbue} {Rate} Diff {Lore} {Race} {Rank} {Skill} {LF} {Spells} {LF} {Value} {Mat} {Wrk} {TinkCnt}"
+                    sTemplate = "{Mana} {Elem} {Imbue} {Rate} {Lore} {Race} {Rank} {Skill} {LF} {Spells} {LF} {Value} {Mat} {Wrk} {TinkCnt}"
             End Select
 
             ' sPos is the start of template text not yet copied. nPos is the next "{".
@@ -474,7 +474,7 @@ Friend Class impDescriptions
                         If showActual Then
                             Return Math.Round(attr, 2).ToString("+0.00%;-0.00%; ")
                         Else
-                            Return Convert.ToInt32(attr).ToString("+0%;-0%; ")
+                            Return attr.ToString("+0%;-0%; ")
                         End If
                     End If
                 Case "VALUE"

@@ -322,7 +322,7 @@ Namespace Decal.Adapter.Wrappers
         End Property
 
         Public Overrides Function ToString() As String
-            If Values(1) IsNot Nothing Then Return String.Format("icon 0x{0:X}", Values(1))
+            If Values(1) IsNot Nothing Then Return String.Format("icon 0x{0:X}", Convert.ToInt64(Values(1)))
             Return Convert.ToString(Values(0))
         End Function
     End Class
