@@ -1041,7 +1041,8 @@ Public Class Plugin
                 Else
                     ItemDisplay.SearchXML(impGlobals.SearchPath & xmlFile, searchV.ToUpper())
                 End If
-                'Display the new Items List
+                'Display the new Items List, in place of the rows shown before
+                listItems.Clear()
                 DisplayXML()
             End If
 

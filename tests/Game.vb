@@ -17,10 +17,13 @@ Friend Class Game
     Private ReadOnly Output As New StringWriter
     Friend ReadOnly Session As HostSession
 
-    ''' <summary>settingsXml: the elements of an ImpSettings.XML to start with, if any.</summary>
-    Friend Sub New(Optional settingsXml As String = Nothing)
-        If Directory.Exists(SavedFiles) Then Directory.Delete(SavedFiles, True)
-        File.Delete(SettingsFile)
+    ''' <summary>
+    ''' settingsXml: the elements of an ImpSettings.XML to start with, if any; keepFiles: start with
+    ''' the settings and lists that the last game left.
+    ''' </summary>
+    Friend Sub New(Optional settingsXml As String = Nothing, Optional keepFiles As Boolean = False)
+        If Directory.Exists(SavedFiles) AndAlso Not keepFiles Then Directory.Delete(SavedFiles, True)
+        If Not keepFiles Then File.Delete(SettingsFile)
         If settingsXml IsNot Nothing Then File.WriteAllText(SettingsFile, "<ObjSettings>" & settingsXml & "</ObjSettings>")
         Session = New HostSession(Path.Combine(Folder, "ImpInventory.dll"), Path.Combine(Folder, "world.xml"), Output)
     End Sub
