@@ -72,6 +72,7 @@ Public Class ScanTests
             Dim shown As String = game.Run("reply", "select listItems 2", "show listDisplay")
             Assert.Contains("Mace", shown)
             Assert.Contains("Owner: Chest 7000", shown)
+            Assert.Contains("Uses: 3 of 5", game.Run("select listItems 0", "show listDisplay"))
             game.Run("/imp save")
             Assert.True(File.Exists(Path.Combine(Game.SavedFiles, "Stubton-0x1B58-CHEST.xml")))
         End Using
@@ -138,7 +139,10 @@ Public Class ScanTests
                               "| Wield Req: Heavy Weapons 250", "| Tinker: Smith (2)"}
                 Assert.Contains(line, shown)
             Next
-            Assert.Contains("| Equipped", game.Run("select listItems 6", "show listDisplay"))
+            shown = game.Run("select listItems 6", "show listDisplay")
+            For Each line In {"| Equipped", "| SpellCraft: 250", "| Creator: Smith", "| To my liege", "| Tester"}
+                Assert.Contains(line, shown)
+            Next
         End Using
     End Sub
 End Class
