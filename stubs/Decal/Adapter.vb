@@ -32,7 +32,7 @@ Namespace Decal.Adapter
         End Sub
     End Class
 
-    <AttributeUsage(AttributeTargets.Field Or AttributeTargets.Property)>
+    <AttributeUsage(AttributeTargets.Field)>
     Public Class ControlReferenceAttribute
         Inherits Attribute
         Public ReadOnly Property Control As String
@@ -153,10 +153,6 @@ Namespace Decal.Adapter
                     Else
                         plugType.GetProperty(through.PropertyName, Members).SetValue(Me, _DefaultView.Controls(ref.Control), Nothing)
                     End If
-                Next
-                For Each prop As PropertyInfo In plugType.GetProperties(Members)
-                    Dim ref = CType(Attribute.GetCustomAttribute(prop, GetType(ControlReferenceAttribute)), ControlReferenceAttribute)
-                    If ref IsNot Nothing Then prop.SetValue(Me, _DefaultView.Controls(ref.Control), Nothing)
                 Next
 
                 If Attribute.IsDefined(plugType, GetType(WireUpControlEventsAttribute)) Then
