@@ -16,7 +16,6 @@ Namespace Decal.Adapter.Wrappers
         Friend ReadOnly Items As New List(Of ControlWrapper)
         Public Property Title As String
         Public Property Position As Rectangle
-        Friend Active As Boolean
 
         Friend Sub New(owner As PluginHost, doc As XmlDocument)
             Me.Owner = owner
@@ -35,8 +34,8 @@ Namespace Decal.Adapter.Wrappers
             End Get
         End Property
 
+        ''' <summary>Every open view is shown, so there is nothing more to do.</summary>
         Public Sub Activate()
-            Active = True
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose

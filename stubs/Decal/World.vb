@@ -115,54 +115,52 @@ Namespace Decal.Adapter.Wrappers
             End Get
         End Property
 
-        Private Function Find(key As String, ByRef value As Object) As Boolean
+        ''' <summary>Sets value, of the type the value is kept in, only when the object has that key.</summary>
+        Private Function Find(Of T)(key As String, ByRef value As T) As Boolean
+            Dim found As Object = Nothing
             If key = "L" & CInt(LongValueKey.SpellCount) AndAlso Spells.Count > 0 Then
-                value = Spells.Count
-                Return True
+                found = Spells.Count
+            ElseIf Not Known.TryGetValue(key, found) Then
+                Return False
             End If
-            Return Known.TryGetValue(key, value)
+            value = CType(found, T)
+            Return True
         End Function
 
         Public ReadOnly Property Values(key As LongValueKey, Optional defaultValue As Integer = 0) As Integer
             Get
-                Dim found As Object = Nothing
-                Return If(Find("L" & CInt(key), found), CInt(found), defaultValue)
+                Dim value As Integer = defaultValue
+                Exists(key, value)
+                Return value
             End Get
         End Property
 
         Public ReadOnly Property Values(key As DoubleValueKey) As Double
             Get
-                Dim found As Object = Nothing
-                Return If(Find("D" & CInt(key), found), CDbl(found), 0.0)
+                Dim value As Double = 0.0
+                Exists(key, value)
+                Return value
             End Get
         End Property
 
         Public ReadOnly Property Values(key As StringValueKey) As String
             Get
-                Dim found As Object = Nothing
-                Return If(Find("S" & CInt(key), found), CStr(found), "")
+                Dim value As String = ""
+                Exists(key, value)
+                Return value
             End Get
         End Property
 
         Public Function Exists(key As LongValueKey, ByRef value As Integer) As Boolean
-            Dim found As Object = Nothing
-            If Not Find("L" & CInt(key), found) Then Return False
-            value = CInt(found)
-            Return True
+            Return Find("L" & CInt(key), value)
         End Function
 
         Public Function Exists(key As DoubleValueKey, ByRef value As Double) As Boolean
-            Dim found As Object = Nothing
-            If Not Find("D" & CInt(key), found) Then Return False
-            value = CDbl(found)
-            Return True
+            Return Find("D" & CInt(key), value)
         End Function
 
         Public Function Exists(key As StringValueKey, ByRef value As String) As Boolean
-            Dim found As Object = Nothing
-            If Not Find("S" & CInt(key), found) Then Return False
-            value = CStr(found)
-            Return True
+            Return Find("S" & CInt(key), value)
         End Function
     End Class
 
