@@ -292,7 +292,7 @@ Class FileOpenView
                 End If
                 ListFiles()
             Else
-                txtFile.Text = lstFiles(e.Row)(1)(0).ToString
+                txtFile.Text = Path.GetFileNameWithoutExtension(lstFiles(e.Row)(1)(0).ToString)
             End If
         Catch exp As Exception
             Trace.WriteLineIf(impSettings.ErrorLevel >= TraceLevel.Error, "File Dialog List Change - " & exp.Message & exp.StackTrace)

@@ -177,8 +177,10 @@ Public Class Plugin
             SetupSearchList()
 
             ' ItemDisplay writes item details into this list, so it must be set before any
-            ' item is selected.
+            ' item is selected. The item document starts with its empty Items root, which a
+            ' search adds to when Clear On Search is off.
             ItemDisplay.listDisplay = TryCast(DefaultView.Controls("listDisplay"), ListWrapper)
+            ItemDisplay.ClearXML()
 
             ' Pack scan is the default mode at start.
             chkPackScan.Checked = True
@@ -339,8 +341,8 @@ Public Class Plugin
             ' name, so the default is selected.
             cmbHtmlXSLT.Clear()
             cmbHtmlXSLT.Add("{Default}", "Html.Default.xslt")
-            For Each StyleInfo In dirInfo.GetFiles("*.Html.XSLT")
-                ' Drops the 10-character ".Html.XSLT" suffix for display, so "Blue.Html.xslt"
+            For Each StyleInfo In dirInfo.GetFiles("*.Html.xslt")
+                ' Drops the 10-character ".Html.xslt" suffix for display, so "Blue.Html.xslt"
                 ' is listed as "Blue". The full file name is the item data.
                 lslDir = StyleInfo.Name.Substring(0, StyleInfo.Name.Length - 10)
                 cmbHtmlXSLT.Add(lslDir, StyleInfo.Name.ToString)
@@ -356,8 +358,8 @@ Public Class Plugin
             i = 0
             cmbTextXSLT.Clear()
             cmbTextXSLT.Add("{Default}", "Text.Default.xslt")
-            For Each StyleInfo In dirInfo.GetFiles("*.Text.XSLT")
-                ' Same 10-character trim, here for ".Text.XSLT".
+            For Each StyleInfo In dirInfo.GetFiles("*.Text.xslt")
+                ' Same 10-character trim, here for ".Text.xslt".
                 lslDir = StyleInfo.Name.Substring(0, StyleInfo.Name.Length - 10)
                 cmbTextXSLT.Add(lslDir, StyleInfo.Name.ToString)
                 If StyleInfo.Name.ToString = impGlobals.impSettings.SaveXSLTText Then
@@ -1404,8 +1406,9 @@ Public Class Plugin
     End Function
 
     ''' <summary>
-    ''' Nested containers are walked recursively and their contents join the same queue. The
-    ''' return value reflects only whether this container itself had any contents.
+    ''' Nested containers are walked recursively and their contents join the same queue, but for
+    ''' the main pack, whose side packs are scanned through their own slots. The return value
+    ''' reflects only whether this container itself had any contents.
     ''' </summary>
     Private Function BuildContainerScanQueue(cGUID As Integer) As Boolean
         Dim Pack As WorldObjectCollection = ACWorld.GetByContainer(cGUID)
@@ -1416,7 +1419,7 @@ Public Class Plugin
                 Dim IdData As Long = 0
                 For Each testWO As WorldObject In Pack
                     If testWO.ObjectClass = ObjectClass.Container Then
-                        BuildContainerScanQueue(testWO.Id)
+                        If cGUID <> ACCharacter.Id Then BuildContainerScanQueue(testWO.Id)
                     Else
                         ' Already identified items are listed without the category test.
                         If testWO.HasIdData Then
@@ -1434,7 +1437,7 @@ Public Class Plugin
             Else
                 For Each tmpWO As WorldObject In Pack
                     If tmpWO.ObjectClass = ObjectClass.Container Then
-                        BuildContainerScanQueue(tmpWO.Id)
+                        If cGUID <> ACCharacter.Id Then BuildContainerScanQueue(tmpWO.Id)
                     Else
                         If tmpWO.HasIdData Then
                             AddToItemList(tmpWO)

@@ -64,12 +64,13 @@ Public Class ListTests
     <Fact>
     Public Sub SearchFindsItemsByNameDescriptionAndSpells()
         Using game As Game = GameWithSavedLists()
-            Dim shown As String = game.Run("type txtSearch iRoN", "show listItems")
+            ' With Clear On Search off, the first search of a start adds to the empty list.
+            Dim shown As String = game.Run("check chkClearOnSearch off", "type txtSearch iRoN", "show listItems")
             Assert.Contains("4 rows", shown)
             Assert.Contains("| Iron Sword |", shown)
             ' Found items show their file's player.
             Assert.Contains("Owner: Alt", game.Run("select listItems 3", "show listDisplay"))
-            Assert.Contains("4 rows", game.Run("type txtSearch ", "show listItems"))
+            Assert.Contains("4 rows", game.Run("check chkClearOnSearch on", "type txtSearch ", "show listItems"))
             Assert.Contains("0 rows", game.Run("type txtSearch yellow", "show listItems"))
             Assert.Contains("2 rows", game.Run("check chkSearchDesc on", "click cmdSearch", "show listItems"))
             Assert.Contains("4 rows", game.Run("check chkClearOnSearch off", "click cmdSearch", "show listItems"))

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Text.RegularExpressions
 Imports Xunit
 
 Public Class ScanTests
@@ -31,10 +32,16 @@ Public Class ScanTests
             Assert.Contains("[Imp] - ID Complete.", game.Run("reply"))
             Assert.True(File.Exists(Path.Combine(Game.SavedFiles, "Stubton-Tester-FULL.xml")))
 
-            ' Leaving the main pack and Pack B out scans Pack A alone.
-            shown = game.Run("click cmdPack0", "click cmdPack2", "/imp pack", "show lblListCnt", "show listItems")
-            Assert.Contains("lblListCnt (38): 4 Items", shown)
-            Assert.Contains("Type=""PACK""", File.ReadAllText(Path.Combine(Game.SavedFiles, "Stubton-Tester-PACK.xml")))
+            ' Leaving Pack B out scans the main pack's own items and Pack A, each once.
+            shown = game.Run("click cmdPack2", "/imp pack", "show lblListCnt", "show listItems")
+            Assert.Contains("lblListCnt (38): 7 Items", shown)
+            Assert.Equal(1, Regex.Matches(shown, "Scroll of Strength Self I").Count)
+            Dim saved As String = File.ReadAllText(Path.Combine(Game.SavedFiles, "Stubton-Tester-PACK.xml"))
+            Assert.Contains("Type=""PACK""", saved)
+            For Each packBItem In {"Ivory Wand", "Salvaged Iron", "Longbow"}
+                Assert.DoesNotContain(packBItem, shown)
+                Assert.DoesNotContain(packBItem, saved)
+            Next
         End Using
     End Sub
 
