@@ -168,6 +168,9 @@ Class FileOpenView
 
         Catch exp As Exception
             Trace.WriteLineIf(impSettings.ErrorLevel >= TraceLevel.Error, "File Dialog List - " & exp.Message & exp.StackTrace)
+            ' A folder that cannot be read still gets its look-in entries, so its parents
+            ' can be chosen there.
+            LookinRequery()
         End Try
 
     End Sub
@@ -215,6 +218,9 @@ Class FileOpenView
                             Dim remainder As String = Me.CurrentPath.Substring(Me.CurrentPath.IndexOf("\") + 1)
                             Dim part As String = ""
                             Dim level As Integer = 0
+                            ' Each entry's data is the path up to its own folder, built level by
+                            ' level, so a folder name met twice in the path keeps its own place.
+                            Dim folderPath As String = rootPath
                             If remainder.EndsWith("\") Then
                                 remainder = remainder.Substring(0, remainder.Length - 1)
                             End If
@@ -222,9 +228,10 @@ Class FileOpenView
                                 If remainder.Contains("\") Then
                                     part = remainder.Substring(0, remainder.IndexOf("\"))
                                     remainder = remainder.Substring(remainder.IndexOf("\") + 1)
-                                    cmbLookin.Add(Space(5 + (level * 2)) & part, CurrentPath.Substring(0, CurrentPath.IndexOf(part) + part.Length))
+                                    cmbLookin.Add(Space(5 + (level * 2)) & part, folderPath & part)
+                                    folderPath &= part & "\"
                                 Else
-                                    cmbLookin.Add(Space(5 + (level * 2)) & remainder, CurrentPath.Substring(0, CurrentPath.IndexOf(remainder) + remainder.Length))
+                                    cmbLookin.Add(Space(5 + (level * 2)) & remainder, folderPath & remainder)
                                     ' The deepest level becomes the selected entry, so the choice
                                     ' shows the current folder rather than its drive.
                                     drivePosition = cmbLookin.Count - 1
@@ -244,6 +251,7 @@ Class FileOpenView
             LookinUpdate = False
 
         Catch exp As Exception
+            LookinUpdate = False
             Trace.WriteLineIf(impSettings.ErrorLevel >= TraceLevel.Error, "File Dialog List - " & exp.Message & exp.StackTrace)
         End Try
 

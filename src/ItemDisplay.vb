@@ -197,7 +197,10 @@ Friend NotInheritable Class ItemDisplay
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
 
                         xmlAttrib = xmlItems.CreateAttribute("MaterialName")
-                        xmlAttrib.InnerText = impDescriptions.tableMaterials.GetById(intVal).Name
+                        ' Without the tables the name is left empty, as ReqSkillName is.
+                        If impDescriptions.DataAvailable Then
+                            xmlAttrib.InnerText = impDescriptions.tableMaterials.GetById(intVal).Name
+                        End If
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
 
@@ -225,7 +228,8 @@ Friend NotInheritable Class ItemDisplay
                     'Imbue
                     If .Exists(CType(179, LongValueKey), intVal) Then
                         xmlAttrib = xmlItems.CreateAttribute("Imbue")
-                        xmlAttrib.InnerText = impDescriptions.tableImbues.GetByID(intVal).NameShort
+                        ' A key the imbue list lacks leaves the text empty.
+                        xmlAttrib.InnerText = impDescriptions.tableImbues.GetByID(intVal)?.NameShort
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
 
@@ -402,7 +406,8 @@ Friend NotInheritable Class ItemDisplay
                     'Slayer - Normalize adds spaces to creature names with underscores
                     If .Exists(CType(166, LongValueKey), intVal) Then
                         xmlAttrib = xmlItems.CreateAttribute("Slayer")
-                        Dim trash As String = impDescriptions.tableSpecies.GetById(intVal).Name.Replace("_", " ")
+                        Dim trash As String = ""
+                        If impDescriptions.DataAvailable Then trash = impDescriptions.tableSpecies.GetById(intVal).Name.Replace("_", " ")
                         xmlAttrib.InnerText = trash
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If

@@ -455,10 +455,10 @@ Public Class Plugin
             Dim dirInfo As New DirectoryInfo(txtSaveDir.Text)
             If dirInfo.Exists Then
                 Trace.WriteLine("Update Setting")
-                ' The path is stored exactly as typed. Callers prepend it to file names
-                ' without adding a separator, so it needs a trailing backslash to act as a
-                ' folder.
+                ' Callers prepend the path to file names without adding a separator, so it
+                ' is stored with a trailing one.
                 impGlobals.impSettings.SaveDirectory = dirInfo.ToString
+                If Not dirInfo.ToString.EndsWith(IO.Path.DirectorySeparatorChar) Then impGlobals.impSettings.SaveDirectory &= IO.Path.DirectorySeparatorChar
             Else
                 txtSaveDir.Text = impGlobals.impSettings.SaveDirectory
             End If
@@ -818,8 +818,10 @@ Public Class Plugin
             ' search folder and 59 the save folder; any other id is ignored.
             Case 33
                 Dim dirInfo As New DirectoryInfo(newPath)
-                ' A missing folder is reported and nothing changes.
+                ' A missing folder is reported and nothing changes. A folder gets a trailing
+                ' separator, as file names are appended to it.
                 If dirInfo.Exists Then
+                    If Not newPath.EndsWith(IO.Path.DirectorySeparatorChar) Then newPath &= IO.Path.DirectorySeparatorChar
                     If impGlobals.impSettings.ChatOutput Then AddChat("Directory Changed To - [" & newPath & "]", 11)
                     impGlobals.SearchPath = newPath
                     ' The search list is rebuilt from the new folder.
@@ -830,6 +832,7 @@ Public Class Plugin
             Case 59
                 Dim dirInfo As New DirectoryInfo(newPath)
                 If dirInfo.Exists Then
+                    If Not newPath.EndsWith(IO.Path.DirectorySeparatorChar) Then newPath &= IO.Path.DirectorySeparatorChar
                     If impGlobals.impSettings.ChatOutput Then AddChat("Directory Changed To - [" & newPath & "]", 11)
                     txtSaveDir.Text = newPath
                     impGlobals.impSettings.SaveDirectory = newPath
@@ -1096,6 +1099,8 @@ Public Class Plugin
     ''' format, and existing files with those names are replaced.
     ''' </summary>
     Private Sub SaveXMLFile(ByVal fileName As String)
+        ' Declared outside the Try, so the catch can close a stream that a failed transform left open.
+        Dim fs As FileStream = Nothing
         Try
             'Items are saved corretly to have the Header Level stuff removed
             If impGlobals.impSettings.SaveXMLFormat Then
@@ -1109,7 +1114,6 @@ Public Class Plugin
             If (impGlobals.impSettings.SaveHTMLFormat OrElse impGlobals.impSettings.SaveTextFormat) Then
                 Dim xslt As New XslCompiledTransform()
                 Dim xmlFile As FileInfo
-                Dim fs As FileStream = Nothing
                 Dim xsltFile As String = ""
 
                 If impGlobals.impSettings.SaveHTMLFormat Then
@@ -1149,6 +1153,7 @@ Public Class Plugin
             End If
 
         Catch ex As Exception
+            If Not fs Is Nothing Then fs.Dispose()
             Trace.WriteLineIf(impGlobals.impSettings.ErrorLevel >= TraceLevel.Error, "Sort Items - " & ex.Message & ex.StackTrace)
         End Try
     End Sub

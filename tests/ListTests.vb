@@ -90,10 +90,11 @@ Public Class ListTests
             File.Copy(Path.Combine(Game.SavedFiles, "Stubton-Tester-FULL.xml"), other & "Stubton-Found-FULL.xml", True)
             Assert.Contains("Saved Files", game.Run("click cmdLoadPath", "show txtFile"))
             Assert.Contains("Invalid Directory - [/no/such/folder]", game.Run("type txtFile /no/such/folder", "click cmdOpen"))
-            Dim shown As String = game.Run("click cmdLoadPath", "type txtFile " & other, "click cmdOpen", "show cmbSearchXML")
+            Dim shown As String = game.Run("click cmdLoadPath", "type txtFile " & other.TrimEnd("/"c), "click cmdOpen", "show cmbSearchXML")
             Assert.Contains("Directory Changed To - [" & other & "]", shown)
             Assert.Contains("1: Found = Stubton-Found-FULL.xml", shown)
             Assert.DoesNotContain("Tester", shown)
+            Assert.Contains("10 rows", game.Run("choose cmbSearchXML 1", "click cmdLoadXML", "show listItems"))
         End Using
     End Sub
 

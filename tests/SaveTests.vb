@@ -106,12 +106,14 @@ Public Class SaveTests
             Dim stored As String = game.Run("show txtSaveDir")
             Assert.Equal(stored, game.Run("type txtSaveDir /no/such/folder", "show txtSaveDir"))
             Assert.Equal(stored, game.Run("type txtSaveDir ", "show txtSaveDir"))
-            game.Run("type txtSaveDir " & other, "/imp pack", "reply", "/imp save")
+            ' A folder typed without its trailing separator still takes the files.
+            game.Run("type txtSaveDir " & other.TrimEnd("/"c), "/imp pack", "reply", "/imp save")
             Assert.True(File.Exists(other & "Stubton-Tester-FULL.xml"))
             Assert.Contains("txtFile (4): " & other, game.Run("click cmdSaveDir", "show txtFile"))
             Assert.Contains("Invalid Directory - [/no/such/folder]", game.Run("type txtFile /no/such/folder", "click cmdOpen"))
-            Assert.Contains("Directory Changed To - [" & Game.Folder & "]", game.Run("click cmdSaveDir", "type txtFile " & Game.Folder, "click cmdOpen"))
-            Assert.Contains("txtSaveDir (60): " & Game.Folder, game.Run("show txtSaveDir"))
+            Dim folder As String = Game.Folder.TrimEnd("/"c)
+            Assert.Contains("Directory Changed To - [" & folder & "/]", game.Run("click cmdSaveDir", "type txtFile " & folder, "click cmdOpen"))
+            Assert.Contains("txtSaveDir (60): " & folder & "/", game.Run("show txtSaveDir"))
         End Using
     End Sub
 End Class

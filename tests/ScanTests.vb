@@ -76,6 +76,7 @@ Public Class ScanTests
         Using game As New Game()
             Assert.Contains("No Items Selected For Identification.", game.Run("/imp chest"))
             Assert.Contains("1 of 3", game.Run("open 7000", "check chkChestScan on", "click cmdStartScan", "show lblListCnt"))
+            ' The Mace's imbue is one the imbue list lacks; the Mace is still in the list.
             Dim shown As String = game.Run("reply", "select listItems 2", "show listDisplay")
             Assert.Contains("Mace", shown)
             Assert.Contains("Owner: Chest 7000", shown)
