@@ -525,7 +525,7 @@ Public Class Plugin
                         ' a pack left out of the scan.
                         .Ctrl.SetImages(0, 0, 0)
                     Else
-                        .Ctrl.SetImages(0, &H60011F8, &H60011F8)
+                        .Ctrl.SetImages(0, impGlobals.IconCancel, impGlobals.IconCancel)
                     End If
                 End If
             End With
@@ -553,7 +553,7 @@ Public Class Plugin
                 If .Scan Then
                     .Ctrl.SetImages(0, 0, 0)
                 Else
-                    .Ctrl.SetImages(0, &H60011F8, &H60011F8)
+                    .Ctrl.SetImages(0, impGlobals.IconCancel, impGlobals.IconCancel)
                 End If
             End With
         End If
@@ -679,46 +679,22 @@ Public Class Plugin
                     ' level. The document keeps its structure and only the order of siblings
                     ' changes. This one sorts as text, so names compare as strings.
                     xslt.Load(New XmlTextReader(New StringReader(String.Concat( _
-                    "<?xml version='1.0'?>", _
-                    "<xsl:stylesheet version=""1.0"" xmlns:xsl=""http://www.w3.org/1999/XSL/Transform"" >", _
-                        "<xsl:output method=""xml"" version=""1.0"" encoding=""UTF-8""/>", _
-                        "<xsl:template match=""/ | @* | node()"">", _
-                            "<xsl:copy>", _
-                                "<xsl:apply-templates select=""@* | node()"">", _
-                                "<xsl:sort select=""@ItemName"" />", _
-                                "</xsl:apply-templates>", _
-                            "</xsl:copy>", _
-                        "</xsl:template>", _
-                    "</xsl:stylesheet>"))))
+                    impGlobals.impSortPrefix, _
+                    "<xsl:sort select=""@ItemName"" />", _
+                    impGlobals.impSortSuffix))))
                 ' Numeric sort, so slot 10 follows slot 9 rather than slot 1.
                 Case 68
                     xslt.Load(New XmlTextReader(New StringReader(String.Concat( _
-                    "<?xml version='1.0'?>", _
-                    "<xsl:stylesheet version=""1.0"" xmlns:xsl=""http://www.w3.org/1999/XSL/Transform"" >", _
-                        "<xsl:output method=""xml"" version=""1.0"" encoding=""UTF-8""/>", _
-                        "<xsl:template match=""/ | @* | node()"">", _
-                            "<xsl:copy>", _
-                                "<xsl:apply-templates select=""@* | node()"">", _
-                                "<xsl:sort select=""@Container"" data-type=""number"" />", _
-                                "<xsl:sort select=""@ContainerSlot"" data-type=""number"" />", _
-                                "</xsl:apply-templates>", _
-                            "</xsl:copy>", _
-                        "</xsl:template>", _
-                    "</xsl:stylesheet>"))))
+                    impGlobals.impSortPrefix, _
+                    "<xsl:sort select=""@Container"" data-type=""number"" />", _
+                    "<xsl:sort select=""@ContainerSlot"" data-type=""number"" />", _
+                    impGlobals.impSortSuffix))))
                 Case 70
                     xslt.Load(New XmlTextReader(New StringReader(String.Concat( _
-                    "<?xml version='1.0'?>", _
-                    "<xsl:stylesheet version=""1.0"" xmlns:xsl=""http://www.w3.org/1999/XSL/Transform"" >", _
-                        "<xsl:output method=""xml"" version=""1.0"" encoding=""UTF-8""/>", _
-                        "<xsl:template match=""/ | @* | node()"">", _
-                            "<xsl:copy>", _
-                                "<xsl:apply-templates select=""@* | node()"">", _
-                                "<xsl:sort select=""@ItemCategory"" />", _
-                                "<xsl:sort select=""@ItemName"" />", _
-                                "</xsl:apply-templates>", _
-                            "</xsl:copy>", _
-                        "</xsl:template>", _
-                    "</xsl:stylesheet>"))))
+                    impGlobals.impSortPrefix, _
+                    "<xsl:sort select=""@ItemCategory"" />", _
+                    "<xsl:sort select=""@ItemName"" />", _
+                    impGlobals.impSortSuffix))))
             End Select
             Dim ms As New MemoryStream()
 
@@ -1364,10 +1340,10 @@ Public Class Plugin
                     For Each testWO As WorldObject In invContents
                         IdData = testWO.Values(LongValueKey.Category)
                         ' With SmartScan on, only items whose category bits all lie inside
-                        ' &HEC0C90F are queued, and any other item is listed without asking
+                        ' impSmartIDMask are queued, and any other item is listed without asking
                         ' the server. Category &H2 passes; &H10 does not, because bit 4 is
                         ' outside the mask.
-                        If ((IdData And &HEC0C90F) = IdData) Then
+                        If ((IdData And impGlobals.impSmartIDMask) = IdData) Then
                             If testWO.HasIdData Then
                                 AddToItemList(testWO)
                             Else
@@ -1431,7 +1407,7 @@ Public Class Plugin
                             AddToItemList(testWO)
                         Else
                             IdData = testWO.Values(LongValueKey.Category)
-                            If ((IdData And &HEC0C90F) = IdData) Then
+                            If ((IdData And impGlobals.impSmartIDMask) = IdData) Then
                                 IDQueue.EnQueue(testWO.Id)
                             Else
                                 AddToItemList(testWO)
@@ -1460,7 +1436,7 @@ Public Class Plugin
     Private Sub AddChat(ByVal sText As String, ByVal iColor As Integer, Optional ByVal iWindow As Integer = 1)
         ' Every message carries the "[Imp] - " prefix. The window defaults to 1, the main
         ' window.
-        ACHooks.AddChatText("[Imp] - " & sText, iColor, iWindow)
+        ACHooks.AddChatText(impGlobals.impChatPrefix & sText, iColor, iWindow)
     End Sub
 #End Region
 
