@@ -191,7 +191,7 @@ Friend NotInheritable Class ItemDisplay
                     End If
 
                     'Material 
-                    If .Exists(CType(131, LongValueKey), intVal) Then
+                    If .Exists(LongValueKey.Material, intVal) Then
                         xmlAttrib = xmlItems.CreateAttribute("MaterialID")
                         xmlAttrib.InnerText = intVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
@@ -205,28 +205,28 @@ Friend NotInheritable Class ItemDisplay
                     End If
 
                     'Work
-                    If .Exists(CType(105, LongValueKey), intVal) Then
+                    If .Exists(LongValueKey.Workmanship, intVal) Then
                         xmlAttrib = xmlItems.CreateAttribute("Workmanship")
                         xmlAttrib.InnerText = intVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
 
                     'Work Divisor
-                    If .Exists(CType(170, LongValueKey), intVal) Then
+                    If .Exists(LongValueKey.NumberItemsSalvagedFrom, intVal) Then
                         xmlAttrib = xmlItems.CreateAttribute("WorkmanshipDivisor")
                         xmlAttrib.InnerText = intVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
 
                     'Work Total
-                    If .Exists(CType(167772169, DoubleValueKey), dblVal) Then
+                    If .Exists(DoubleValueKey.SalvageWorkmanship, dblVal) Then
                         xmlAttrib = xmlItems.CreateAttribute("WorkmanshipTotal")
                         xmlAttrib.InnerText = dblVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
 
                     'Imbue
-                    If .Exists(CType(179, LongValueKey), intVal) Then
+                    If .Exists(LongValueKey.Imbued, intVal) Then
                         xmlAttrib = xmlItems.CreateAttribute("Imbue")
                         ' A key the imbue list lacks leaves the text empty.
                         xmlAttrib.InnerText = impDescriptions.tableImbues.GetByID(intVal)?.NameShort
@@ -269,7 +269,7 @@ Friend NotInheritable Class ItemDisplay
                     End If
 
                     'Armour Level 
-                    If .Exists(CType(28, LongValueKey), intVal) Then
+                    If .Exists(LongValueKey.ArmorLevel, intVal) Then
                         xmlAttrib = xmlItems.CreateAttribute("ArmourLevel")
                         xmlAttrib.InnerText = intVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
@@ -281,43 +281,43 @@ Friend NotInheritable Class ItemDisplay
                     '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
 
                     'Slashing
-                    If .Exists(CType(167772160, DoubleValueKey), dblVal) Then
+                    If .Exists(DoubleValueKey.SlashProt, dblVal) Then
                         xmlAttrib = xmlItems.CreateAttribute("ProtSlashing")
                         xmlAttrib.InnerText = dblVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
                     'Piercing
-                    If .Exists(CType(167772161, DoubleValueKey), dblVal) Then
+                    If .Exists(DoubleValueKey.PierceProt, dblVal) Then
                         xmlAttrib = xmlItems.CreateAttribute("ProtPiercing")
                         xmlAttrib.InnerText = dblVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
                     'Bludgeoning
-                    If .Exists(CType(167772162, DoubleValueKey), dblVal) Then
+                    If .Exists(DoubleValueKey.BludgeonProt, dblVal) Then
                         xmlAttrib = xmlItems.CreateAttribute("ProtBludgeon")
                         xmlAttrib.InnerText = dblVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
                     'Fire
-                    If .Exists(CType(167772165, DoubleValueKey), dblVal) Then
+                    If .Exists(DoubleValueKey.FireProt, dblVal) Then
                         xmlAttrib = xmlItems.CreateAttribute("ProtFire")
                         xmlAttrib.InnerText = dblVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
                     'Cold
-                    If .Exists(CType(167772166, DoubleValueKey), dblVal) Then
+                    If .Exists(DoubleValueKey.ColdProt, dblVal) Then
                         xmlAttrib = xmlItems.CreateAttribute("ProtCold")
                         xmlAttrib.InnerText = dblVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
                     'Acid
-                    If .Exists(CType(167772163, DoubleValueKey), dblVal) Then
+                    If .Exists(DoubleValueKey.AcidProt, dblVal) Then
                         xmlAttrib = xmlItems.CreateAttribute("ProtAcid")
                         xmlAttrib.InnerText = dblVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
                     'Electrical
-                    If .Exists(CType(167772164, DoubleValueKey), dblVal) Then
+                    If .Exists(DoubleValueKey.LightningProt, dblVal) Then
                         xmlAttrib = xmlItems.CreateAttribute("ProtElectrical")
                         xmlAttrib.InnerText = dblVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
@@ -328,31 +328,31 @@ Friend NotInheritable Class ItemDisplay
                     'Weapon Data
                     '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
                     'Speed
-                    If .Exists(CType(218103839, LongValueKey), intVal) AndAlso intVal > -1 Then
+                    If .Exists(LongValueKey.WeapSpeed, intVal) AndAlso intVal > -1 Then
                         xmlAttrib = xmlItems.CreateAttribute("WeaponSpeed")
                         xmlAttrib.InnerText = intVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
                     'Weapon Damage
-                    If .Exists(CType(218103842, LongValueKey), intVal) Then
+                    If .Exists(LongValueKey.MaxDamage, intVal) Then
                         xmlAttrib = xmlItems.CreateAttribute("WeaponDamage")
                         xmlAttrib.InnerText = intVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
 
-                    If .Exists(CType(167772171, DoubleValueKey), dblVal) Then ' WeaponDamageRange
+                    If .Exists(DoubleValueKey.Variance, dblVal) Then ' WeaponDamageRange
                         xmlAttrib = xmlItems.CreateAttribute("WeaponDamageRange")
                         xmlAttrib.InnerText = dblVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
 
-                    If .Exists(CType(167772174, DoubleValueKey), dblVal) Then ' WeaponDamageBonus
+                    If .Exists(DoubleValueKey.DamageBonus, dblVal) Then ' WeaponDamageBonus
                         xmlAttrib = xmlItems.CreateAttribute("WeaponDamageBonus")
                         xmlAttrib.InnerText = dblVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
 
-                    If .Exists(CType(218103841, LongValueKey), intVal) Then ' WeaponDamageType
+                    If .Exists(LongValueKey.DamageType, intVal) Then ' WeaponDamageType
                         xmlAttrib = xmlItems.CreateAttribute("WeaponDamageType")
                         xmlAttrib.InnerText = intVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
@@ -361,25 +361,25 @@ Friend NotInheritable Class ItemDisplay
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
 
-                    If .Exists(CType(167772172, DoubleValueKey), dblVal) Then ' WeaponAttackMod
+                    If .Exists(DoubleValueKey.AttackBonus, dblVal) Then ' WeaponAttackMod
                         xmlAttrib = xmlItems.CreateAttribute("WeaponAttackMod")
                         xmlAttrib.InnerText = dblVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
 
-                    If .Exists(CType(29, DoubleValueKey), dblVal) Then 'WeaponDefMod "29"
+                    If .Exists(DoubleValueKey.MeleeDefenseBonus, dblVal) Then 'WeaponDefMod "29"
                         xmlAttrib = xmlItems.CreateAttribute("WeaponMeleeDefMod")
                         xmlAttrib.InnerText = dblVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
 
-                    If .Exists(CType(149, DoubleValueKey), dblVal) Then ' WeaponMissleDefMod
+                    If .Exists(DoubleValueKey.MissileDBonus, dblVal) Then ' WeaponMissleDefMod
                         xmlAttrib = xmlItems.CreateAttribute("WeaponMissleDefMod")
                         xmlAttrib.InnerText = dblVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
 
-                    If .Exists(CType(150, DoubleValueKey), dblVal) Then ' WeaponMagicDefMod
+                    If .Exists(DoubleValueKey.MagicDBonus, dblVal) Then ' WeaponMagicDefMod
                         xmlAttrib = xmlItems.CreateAttribute("WeaponMagicDefMod")
                         xmlAttrib.InnerText = dblVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
@@ -413,7 +413,7 @@ Friend NotInheritable Class ItemDisplay
                     End If
 
                     'Range
-                    If .Exists(CType(167772173, DoubleValueKey), dblVal) Then
+                    If .Exists(DoubleValueKey.Range, dblVal) Then
                         xmlAttrib = xmlItems.CreateAttribute("Range")
                         xmlAttrib.InnerText = dblVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
@@ -426,7 +426,7 @@ Friend NotInheritable Class ItemDisplay
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
 
-                    If .Exists(CType(109, LongValueKey), intVal) Then 'ReqLoreLevel
+                    If .Exists(LongValueKey.LoreRequirement, intVal) Then 'ReqLoreLevel
                         If intVal > 0 Then 'some items have a strange value here
                             xmlAttrib = xmlItems.CreateAttribute("ReqLore")
                             xmlAttrib.InnerText = intVal.ToString
@@ -434,7 +434,7 @@ Friend NotInheritable Class ItemDisplay
                         End If
                     End If
 
-                    If .Exists(CType(110, LongValueKey), intVal) Then
+                    If .Exists(LongValueKey.RankRequirement, intVal) Then
                         ' As with lore, zero or negative rank values are left out.
                         If intVal > 0 Then
                             xmlAttrib = xmlItems.CreateAttribute("ReqRank")
@@ -443,7 +443,7 @@ Friend NotInheritable Class ItemDisplay
                         End If
                     End If
 
-                    If .Exists(CType(176, LongValueKey), intVal) Then
+                    If .Exists(LongValueKey.ActivationReqSkillID, intVal) Then
                         'ReqSkill
                         xmlAttrib = xmlItems.CreateAttribute("ReqSkill")
                         xmlAttrib.InnerText = intVal.ToString
@@ -460,7 +460,7 @@ Friend NotInheritable Class ItemDisplay
 
                     End If
 
-                    If .Exists(CType(115, LongValueKey), intVal) Then
+                    If .Exists(LongValueKey.SkillLevelReq, intVal) Then
                         If intVal > 0 Then
                             xmlAttrib = xmlItems.CreateAttribute("ReqSkillLevel")
                             xmlAttrib.InnerText = intVal.ToString
@@ -468,7 +468,7 @@ Friend NotInheritable Class ItemDisplay
                         End If
                     End If
 
-                    If .Exists(CType(188, LongValueKey), intVal) Then
+                    If .Exists(LongValueKey.Heritage, intVal) Then
                         'ReqRace
                         xmlAttrib = xmlItems.CreateAttribute("ReqRace")
                         ' desc is reused here. Values outside 1 to 4 are stored as the raw number.
@@ -488,15 +488,15 @@ Friend NotInheritable Class ItemDisplay
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
 
-                    If .Exists(CType(160, LongValueKey), intVal) Then
-                        Dim reqType As Integer = .Values(CType(158, LongValueKey))
+                    If .Exists(LongValueKey.WieldReqValue, intVal) Then
+                        Dim reqType As Integer = .Values(LongValueKey.WieldReqType)
 
                         'Wield Req Type
                         xmlAttrib = xmlItems.CreateAttribute("WieldReqType")
                         xmlAttrib.InnerText = reqType.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
 
-                        Dim reqAttrib As Integer = .Values(CType(159, LongValueKey))
+                        Dim reqAttrib As Integer = .Values(LongValueKey.WieldReqAttribute)
 
                         'Wield Req Attrib
                         xmlAttrib = xmlItems.CreateAttribute("WieldReqAttribute")
@@ -536,14 +536,14 @@ Friend NotInheritable Class ItemDisplay
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
                     'ManaMax
-                    If .Exists(CType(108, LongValueKey), intVal) Then
+                    If .Exists(LongValueKey.MaximumMana, intVal) Then
                         xmlAttrib = xmlItems.CreateAttribute("ManaMax")
                         xmlAttrib.InnerText = intVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
 
                     'ManaRate
-                    If .Exists(CType(5, DoubleValueKey), dblVal) Then
+                    If .Exists(DoubleValueKey.ManaRateOfChange, dblVal) Then
                         ' The stored rate is the reciprocal of the absolute value, rounded to
                         ' whole seconds. Example: -0.05 gives 1/0.05 = 20, which is stored as "20"
                         ' and shown as "1/20sec.".
@@ -596,7 +596,7 @@ Friend NotInheritable Class ItemDisplay
                     End If
 
                     'Num Time Ttinkered
-                    If .Exists(CType(171, LongValueKey), intVal) Then
+                    If .Exists(LongValueKey.NumberTimesTinkered, intVal) Then
                         xmlAttrib = xmlItems.CreateAttribute("TinkerCount")
                         xmlAttrib.InnerText = intVal.ToString
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
@@ -634,7 +634,7 @@ Friend NotInheritable Class ItemDisplay
                     itemsNode.AppendChild(itemNode)
                     ' This value is the spell count; the loop below reads indexes 0 to count minus
                     ' 1.
-                    intVal = .Values(CType(218103838, LongValueKey))
+                    intVal = .Values(LongValueKey.SpellCount)
 
                     ' The Spells element is created only when the item has spells or is a scroll.
                     ' DisplayItem shows spellcraft, lore, skill, rank, race and mana lines only
