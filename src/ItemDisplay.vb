@@ -134,8 +134,6 @@ Friend NotInheritable Class ItemDisplay
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
 
-                    .Values(CType(218103850, LongValueKey)).ToString()
-
                     xmlAttrib = xmlItems.CreateAttribute("Owner")
                     ' ownersName must not be Nothing, since reading Length would throw. The item
                     ' would then be dropped and the error logged.
@@ -801,8 +799,6 @@ Friend NotInheritable Class ItemDisplay
                     dtype = CInt(itemAtt.GetNamedItem("WeaponDamageType").InnerText)
                 End If
 
-                tmpString = ""
-
                 tmpString = impDescriptions.GetDamageTypes(dtype)
                 ' The low end is damage minus damage times variance. The first pair rounds with
                 ' CInt, which uses banker's rounding; the bracketed pair shows up to two decimals.
@@ -902,18 +898,15 @@ Friend NotInheritable Class ItemDisplay
                 AddString(tmpString)
             End If
 
-            Dim iCoverage As Double = 0 'Wear Coverage
             Dim iArmorLevel As Integer = 0
             If itemAtt.GetNamedItem("ArmourLevel") IsNot Nothing Then
                 iArmorLevel = CInt(itemAtt.GetNamedItem("ArmourLevel").InnerText)
                 AddString("Base AL: " & iArmorLevel)
             End If
 
-            ' The bracketed figure on each protection line is this value times the protection, not
-            ' the Coverage attribute. Example: base AL 200 and slashing 1.20 show "Slashing: 1.20
-            ' [240]". With no ArmourLevel the brackets show 0.
-            iCoverage = iArmorLevel
-
+            ' The bracketed figure on each protection line is the base AL times the protection,
+            ' not the Coverage attribute. Example: base AL 200 and slashing 1.20 show "Slashing:
+            ' 1.20 [240]". With no ArmourLevel the brackets show 0.
             'Protections
             'Protections are added as seperated Attributes to prevent problems if Coverage changes in the future.
             'Slashing
@@ -922,7 +915,7 @@ Friend NotInheritable Class ItemDisplay
                 dblProt = Val(itemAtt.GetNamedItem("ProtSlashing").InnerText)
                 ' A protection of zero, or text Val cannot read, produces no line.
                 If dblProt <> 0 Then
-                    tmpString = "Slashing: " & dblProt.ToString("0.00") & " [" & Math.Round((iCoverage * dblProt), 0) & "]"
+                    tmpString = "Slashing: " & dblProt.ToString("0.00") & " [" & Math.Round((iArmorLevel * dblProt), 0) & "]"
                     AddString(tmpString)
                 End If
             End If
@@ -932,7 +925,7 @@ Friend NotInheritable Class ItemDisplay
             If itemAtt.GetNamedItem("ProtPiercing") IsNot Nothing Then
                 dblProt = Val(itemAtt.GetNamedItem("ProtPiercing").InnerText)
                 If dblProt <> 0 Then
-                    tmpString = "Piercing: " & dblProt.ToString("0.00") & " [" & Math.Round((iCoverage * dblProt), 0) & "]"
+                    tmpString = "Piercing: " & dblProt.ToString("0.00") & " [" & Math.Round((iArmorLevel * dblProt), 0) & "]"
                     AddString(tmpString)
                 End If
             End If
@@ -942,7 +935,7 @@ Friend NotInheritable Class ItemDisplay
             If itemAtt.GetNamedItem("ProtBludgeon") IsNot Nothing Then
                 dblProt = Val(itemAtt.GetNamedItem("ProtBludgeon").InnerText)
                 If dblProt <> 0 Then
-                    tmpString = "Bludgeon: " & dblProt.ToString("0.00") & " [" & Math.Round((iCoverage * dblProt), 0) & "]"
+                    tmpString = "Bludgeon: " & dblProt.ToString("0.00") & " [" & Math.Round((iArmorLevel * dblProt), 0) & "]"
                     AddString(tmpString)
                 End If
             End If
@@ -952,7 +945,7 @@ Friend NotInheritable Class ItemDisplay
             If itemAtt.GetNamedItem("ProtFire") IsNot Nothing Then
                 dblProt = Val(itemAtt.GetNamedItem("ProtFire").InnerText)
                 If dblProt <> 0 Then
-                    tmpString = "Fire: " & dblProt.ToString("0.00") & " [" & Math.Round((iCoverage * dblProt), 0) & "]"
+                    tmpString = "Fire: " & dblProt.ToString("0.00") & " [" & Math.Round((iArmorLevel * dblProt), 0) & "]"
                     AddString(tmpString)
                 End If
             End If
@@ -962,7 +955,7 @@ Friend NotInheritable Class ItemDisplay
             If itemAtt.GetNamedItem("ProtCold") IsNot Nothing Then
                 dblProt = Val(itemAtt.GetNamedItem("ProtCold").InnerText)
                 If dblProt <> 0 Then
-                    tmpString = "Cold: " & dblProt.ToString("0.00") & " [" & Math.Round((iCoverage * dblProt), 0) & "]"
+                    tmpString = "Cold: " & dblProt.ToString("0.00") & " [" & Math.Round((iArmorLevel * dblProt), 0) & "]"
                     AddString(tmpString)
                 End If
             End If
@@ -972,7 +965,7 @@ Friend NotInheritable Class ItemDisplay
             If itemAtt.GetNamedItem("ProtAcid") IsNot Nothing Then
                 dblProt = Val(itemAtt.GetNamedItem("ProtAcid").InnerText)
                 If dblProt <> 0 Then
-                    tmpString = "Acid: " & dblProt.ToString("0.00") & " [" & Math.Round((iCoverage * dblProt), 0) & "]"
+                    tmpString = "Acid: " & dblProt.ToString("0.00") & " [" & Math.Round((iArmorLevel * dblProt), 0) & "]"
                     AddString(tmpString)
                 End If
             End If
@@ -982,7 +975,7 @@ Friend NotInheritable Class ItemDisplay
             If itemAtt.GetNamedItem("ProtElectrical") IsNot Nothing Then
                 dblProt = Val(itemAtt.GetNamedItem("ProtElectrical").InnerText)
                 If dblProt <> 0 Then
-                    tmpString = "Electrical: " & dblProt.ToString("0.00") & " [" & Math.Round((iCoverage * dblProt), 0) & "]"
+                    tmpString = "Electrical: " & dblProt.ToString("0.00") & " [" & Math.Round((iArmorLevel * dblProt), 0) & "]"
                     AddString(tmpString)
                 End If
             End If

@@ -345,9 +345,9 @@ Public Class Plugin
                 ' Drops the 10-character ".Html.xslt" suffix for display, so "Blue.Html.xslt"
                 ' is listed as "Blue". The full file name is the item data.
                 lslDir = StyleInfo.Name.Substring(0, StyleInfo.Name.Length - 10)
-                cmbHtmlXSLT.Add(lslDir, StyleInfo.Name.ToString)
+                cmbHtmlXSLT.Add(lslDir, StyleInfo.Name)
                 ' Exact, case-sensitive match against the stored file name.
-                If StyleInfo.Name.ToString = impGlobals.impSettings.SaveXSLTHtml Then
+                If StyleInfo.Name = impGlobals.impSettings.SaveXSLTHtml Then
                     i = cmbHtmlXSLT.Count - 1
                 End If
             Next
@@ -361,8 +361,8 @@ Public Class Plugin
             For Each StyleInfo In dirInfo.GetFiles("*.Text.xslt")
                 ' Same 10-character trim, here for ".Text.xslt".
                 lslDir = StyleInfo.Name.Substring(0, StyleInfo.Name.Length - 10)
-                cmbTextXSLT.Add(lslDir, StyleInfo.Name.ToString)
-                If StyleInfo.Name.ToString = impGlobals.impSettings.SaveXSLTText Then
+                cmbTextXSLT.Add(lslDir, StyleInfo.Name)
+                If StyleInfo.Name = impGlobals.impSettings.SaveXSLTText Then
                     i = cmbTextXSLT.Count - 1
                 End If
             Next
@@ -887,7 +887,7 @@ Public Class Plugin
     Private Function BuildIDMask() As Integer
         Dim ItemMask As Integer = 0
         For Each scanItem As StructTypeScan In tglTypes
-            If scanItem.Scan Then ItemMask = ItemMask Or CInt(scanItem.Mask)
+            If scanItem.Scan Then ItemMask = ItemMask Or scanItem.Mask
         Next
         Return ItemMask
     End Function
@@ -1518,7 +1518,7 @@ Public Class Plugin
                                     End If
                                 ElseIf (impGlobals.impSettings.IDToChat AndAlso tmpWO.Values(LongValueKey.Value) > 0) Then
                                     Dim iValue As Integer = tmpWO.Values(LongValueKey.Value)
-                                    Dim dValue As Double = 42
+                                    Dim dValue As Double
                                     If tmpWO.Exists(DoubleValueKey.SalvageWorkmanship, dValue) Then
                                         If impGlobals.impSettings.ChatOutput Then AddChat(tmpWO.Name & " - " & "Value: " & iValue.ToString & " (" & dValue & ")", impGlobals.impSettings.ChatColour, impGlobals.impSettings.ChatWindow)
                                     Else

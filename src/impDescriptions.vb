@@ -567,8 +567,7 @@ Friend Class impDescriptions
                     Dim attr As Integer = 0
                     If iWO.Exists(Decal.Adapter.Wrappers.LongValueKey.Material, attr) Then
                         ' The material name comes straight from tableMaterials.
-                        Dim ret As String = tableMaterials.GetById(attr).Name
-                        Return ret
+                        Return tableMaterials.GetById(attr).Name
                     End If
                 Case "WRK"
                     Dim wrk As Double = 0.0!
