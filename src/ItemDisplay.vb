@@ -404,9 +404,9 @@ Friend NotInheritable Class ItemDisplay
                     'Slayer - Normalize adds spaces to creature names with underscores
                     If .Exists(CType(166, LongValueKey), intVal) Then
                         xmlAttrib = xmlItems.CreateAttribute("Slayer")
-                        Dim trash As String = ""
-                        If impDescriptions.DataAvailable Then trash = impDescriptions.tableSpecies.GetById(intVal).Name.Replace("_", " ")
-                        xmlAttrib.InnerText = trash
+                        Dim slayerName As String = ""
+                        If impDescriptions.DataAvailable Then slayerName = impDescriptions.tableSpecies.GetById(intVal).Name.Replace("_", " ")
+                        xmlAttrib.InnerText = slayerName
                         itemNode.Attributes.SetNamedItem(xmlAttrib)
                     End If
 

@@ -188,8 +188,8 @@ Public Class Plugin
             ' -1 in either coordinate means no position was saved. Only the saved left and top
             ' are applied; the current width and height are kept.
             If impGlobals.impSettings.SaveViewPosition AndAlso impGlobals.impSettings.MainViewTop > -1 AndAlso impGlobals.impSettings.MainViewLeft > -1 Then
-                Dim testRect As New System.Drawing.Rectangle(impGlobals.impSettings.MainViewLeft, impGlobals.impSettings.MainViewTop, DefaultView.Position.Width, DefaultView.Position.Height)
-                DefaultView.Position = testRect
+                Dim viewRect As New System.Drawing.Rectangle(impGlobals.impSettings.MainViewLeft, impGlobals.impSettings.MainViewTop, DefaultView.Position.Width, DefaultView.Position.Height)
+                DefaultView.Position = viewRect
             End If
 
         Catch ex As Exception
@@ -308,7 +308,7 @@ Public Class Plugin
     End Sub
 
     Private Sub InitOptionChoices()
-        Dim lslDir As String, i As Integer
+        Dim styleName As String, i As Integer
 
         Try
             Trace.WriteLineIf(impGlobals.impSettings.ErrorLevel = TraceLevel.Verbose, "Init Choice Controls")
@@ -334,7 +334,7 @@ Public Class Plugin
             Dim StyleInfo As FileInfo
             'HTML Stylesheet
             i = 0
-            lslDir = ""
+            styleName = ""
             Dim dirInfo As New DirectoryInfo(impGlobals.myPath & "Stylesheets\")
 
             ' Entry 0 is the default stylesheet. i stays 0 when no file matches the saved
@@ -344,8 +344,8 @@ Public Class Plugin
             For Each StyleInfo In dirInfo.GetFiles("*.Html.xslt")
                 ' Drops the 10-character ".Html.xslt" suffix for display, so "Blue.Html.xslt"
                 ' is listed as "Blue". The full file name is the item data.
-                lslDir = StyleInfo.Name.Substring(0, StyleInfo.Name.Length - 10)
-                cmbHtmlXSLT.Add(lslDir, StyleInfo.Name)
+                styleName = StyleInfo.Name.Substring(0, StyleInfo.Name.Length - 10)
+                cmbHtmlXSLT.Add(styleName, StyleInfo.Name)
                 ' Exact, case-sensitive match against the stored file name.
                 If StyleInfo.Name = impGlobals.impSettings.SaveXSLTHtml Then
                     i = cmbHtmlXSLT.Count - 1
@@ -360,8 +360,8 @@ Public Class Plugin
             cmbTextXSLT.Add("{Default}", "Text.Default.xslt")
             For Each StyleInfo In dirInfo.GetFiles("*.Text.xslt")
                 ' Same 10-character trim, here for ".Text.xslt".
-                lslDir = StyleInfo.Name.Substring(0, StyleInfo.Name.Length - 10)
-                cmbTextXSLT.Add(lslDir, StyleInfo.Name)
+                styleName = StyleInfo.Name.Substring(0, StyleInfo.Name.Length - 10)
+                cmbTextXSLT.Add(styleName, StyleInfo.Name)
                 If StyleInfo.Name = impGlobals.impSettings.SaveXSLTText Then
                     i = cmbTextXSLT.Count - 1
                 End If
@@ -569,9 +569,9 @@ Public Class Plugin
 
                 ' The item data is a bare file name; the folder comes from SearchPath.
                 Dim xmlFile As String = impGlobals.SearchPath & Convert.ToString(cmbSearchXML.Data.Item(cmbSearchXML.Selected))
-                Dim dirInfo As New FileInfo(xmlFile)
+                Dim xmlInfo As New FileInfo(xmlFile)
 
-                If dirInfo.Exists Then
+                If xmlInfo.Exists Then
                     ' True also clears the previous document, which Load replaces.
                     ClearDisplay(True)
                     ' No resolver is set, so loading does not fetch external DTDs or entities
@@ -580,7 +580,7 @@ Public Class Plugin
                     ItemDisplay.xmlItems.Load(xmlFile)
                     Dim rowX As ListRow
                     Dim xmlNodes As XmlNode
-                    Dim iID As Integer
+                    Dim iIcon As Integer
                     ' Rows come from the children of the first Items element. Each child needs
                     ' GUID, Icon, ItemName and ItemCategory attributes.
                     Dim xmlList As XmlNode = ItemDisplay.xmlItems.SelectSingleNode("//Items")
@@ -588,12 +588,12 @@ Public Class Plugin
                         rowX = listItems.Add
                         rowX(0)(0) = 0
                         rowX(1)(0) = CInt(xmlNodes.Attributes.GetNamedItem("GUID").Value)
-                        iID = CInt(xmlNodes.Attributes.GetNamedItem("Icon").Value)
+                        iIcon = CInt(xmlNodes.Attributes.GetNamedItem("Icon").Value)
                         ' An icon of 0 leaves the image cell empty. Otherwise the same offset
                         ' is added as everywhere else an icon enters this list.
-                        If Not iID = 0 Then
-                            iID += &H6000000
-                            rowX(2)(1) = iID
+                        If Not iIcon = 0 Then
+                            iIcon += &H6000000
+                            rowX(2)(1) = iIcon
                         End If
                         rowX(3)(0) = xmlNodes.Attributes.GetNamedItem("ItemName").Value
                         rowX(4)(0) = xmlNodes.Attributes.GetNamedItem("ItemCategory").Value
@@ -1089,17 +1089,17 @@ Public Class Plugin
             'If HTML/Print or Text Output is desired on manual sort the XML
             If (impGlobals.impSettings.SaveHTMLFormat OrElse impGlobals.impSettings.SaveTextFormat) Then
                 Dim xslt As New XslCompiledTransform()
-                Dim xmlFile As FileInfo
+                Dim xsltInfo As FileInfo
                 Dim xsltFile As String = ""
 
                 If impGlobals.impSettings.SaveHTMLFormat Then
                     xsltFile = impGlobals.myPath & "Stylesheets\" & impGlobals.impSettings.SaveXSLTHtml
-                    xmlFile = New FileInfo(xsltFile)
-                    If xmlFile.Exists Then
+                    xsltInfo = New FileInfo(xsltFile)
+                    If xsltInfo.Exists Then
                         fs = New FileStream(fileName & ".html", FileMode.Create)
                         ' The same transform object serves both formats; Load replaces the
                         ' previous stylesheet.
-                        xslt.Load(xmlFile.FullName)
+                        xslt.Load(xsltInfo.FullName)
                         xslt.Transform(ItemDisplay.xmlItems, Nothing, fs)
                         fs.Position = 0
                         fs.Flush()
@@ -1112,10 +1112,10 @@ Public Class Plugin
 
                 If impGlobals.impSettings.SaveTextFormat Then
                     xsltFile = impGlobals.myPath & "Stylesheets\" & impGlobals.impSettings.SaveXSLTText
-                    xmlFile = New FileInfo(xsltFile)
-                    If xmlFile.Exists Then
+                    xsltInfo = New FileInfo(xsltFile)
+                    If xsltInfo.Exists Then
                         fs = New FileStream(fileName & ".txt", FileMode.Create)
-                        xslt.Load(xmlFile.FullName)
+                        xslt.Load(xsltInfo.FullName)
                         xslt.Transform(ItemDisplay.xmlItems, Nothing, fs)
                         fs.Position = 0
                         fs.Flush()
@@ -1154,10 +1154,10 @@ Public Class Plugin
             cmbSearchXML.Clear()
             ' Entry 0 is always the ALL entry, and SearchXMLs depends on that position.
             cmbSearchXML.Add("(Search All XMLS)", "ALL")
-            Dim newLVL As New Xml.XmlDocument
+            Dim xmlDoc As New Xml.XmlDocument
             ' No resolver is set, so parsing candidate files does not fetch external
             ' resources.
-            newLVL.XmlResolver = Nothing
+            xmlDoc.XmlResolver = Nothing
             Dim newFileInfo As FileInfo
             Dim dirInfo As New DirectoryInfo(impGlobals.SearchPath)
             For Each newFileInfo In dirInfo.GetFiles(searchF)
@@ -1181,8 +1181,8 @@ Public Class Plugin
                 If isValid Then
                     ' Every candidate is parsed in full, and files without an Items element
                     ' are left out of the list.
-                    newLVL.Load(newFileInfo.FullName)
-                    Dim xmlList As XmlNode = newLVL.SelectSingleNode("//Items")
+                    xmlDoc.Load(newFileInfo.FullName)
+                    Dim xmlList As XmlNode = xmlDoc.SelectSingleNode("//Items")
                     If Not xmlList Is Nothing Then
                         ' Example: with both filters on, server "S1" and file "S1-P-FULL.xml"
                         ' give offset 3 and fileEnd 9, so the entry shows "P". The item data
@@ -1224,16 +1224,16 @@ Public Class Plugin
     ''' </summary>
     Private Sub DisplayXML()
         Dim rowX As ListRow
-        Dim xmlNodes As XmlNode, iID As Integer = 0
+        Dim xmlNodes As XmlNode, iIcon As Integer = 0
         Dim xmlList As XmlNode = ItemDisplay.xmlItems.SelectSingleNode("//Items")
         For Each xmlNodes In xmlList
             rowX = listItems.Add
             rowX(0)(0) = 0
             rowX(1)(0) = Convert.ToInt32(xmlNodes.Attributes.GetNamedItem("GUID").Value)
-            iID = Convert.ToInt32(xmlNodes.Attributes.GetNamedItem("Icon").Value)
-            If Not iID = 0 Then
-                iID += &H6000000
-                rowX(2)(1) = iID
+            iIcon = Convert.ToInt32(xmlNodes.Attributes.GetNamedItem("Icon").Value)
+            If Not iIcon = 0 Then
+                iIcon += &H6000000
+                rowX(2)(1) = iIcon
             End If
             rowX(3)(0) = xmlNodes.Attributes.GetNamedItem("ItemName").Value
             rowX(4)(0) = xmlNodes.Attributes.GetNamedItem("ItemCategory").Value
@@ -1242,7 +1242,7 @@ Public Class Plugin
 
     Private Sub AddToItemList(ByRef tWO As WorldObject)
         Try
-            Dim iID As Integer
+            Dim iIcon As Integer
             ' Containers and foci are neither listed nor added to the XML.
             Select Case tWO.ObjectClass
                 'Dont pad the list with Containers
@@ -1252,10 +1252,10 @@ Public Class Plugin
                     With listItems.Add
                         .Item(0)(0) = 0
                         .Item(1)(0) = tWO.Id
-                        iID = tWO.Values(LongValueKey.Icon)
-                        If Not iID = 0 Then
-                            iID += &H6000000
-                            .Item(2)(1) = iID
+                        iIcon = tWO.Values(LongValueKey.Icon)
+                        If Not iIcon = 0 Then
+                            iIcon += &H6000000
+                            .Item(2)(1) = iIcon
                         End If
                         .Item(3)(0) = tWO.Values(StringValueKey.Name)
                         .Item(4)(0) = impDescriptions.GetCategoryName(tWO.Values(LongValueKey.Category))
